@@ -284,7 +284,7 @@ Public Class modParamètres
 
         ' This writes the newly added defaults and the IhmPaths removal back to the file. Without
         ' it, neither would persist to the next start.
-        config.Save(ConfigurationSaveMode.Minimal)
+        config.Save(ConfigurationSaveMode.Full)
     End Sub
 
 
