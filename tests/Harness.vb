@@ -14,7 +14,10 @@ Public Class ProgramRun
     Public ReadOnly Environment As New Dictionary(Of String, String)
     Public Output As String = ""
 
-    ''' <summary>Settings are the .param keys; with a database they start from its login.</summary>
+    ''' <summary>
+    ''' Settings are the .param keys and values, "{dir}" standing for the run's folder; with a
+    ''' database they start from its login.
+    ''' </summary>
     Public Sub New(ByVal Db As TestDatabase, ParamArray Settings() As String)
         Directory.CreateDirectory(Folder)
         For Each Fichier In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
@@ -28,7 +31,7 @@ Public Class ProgramRun
         Keys.AddRange(Settings)
         Dim Param As New Text.StringBuilder("<?xml version=""1.0"" encoding=""utf-8""?><configuration><appSettings>")
         For I As Integer = 0 To Keys.Count - 1 Step 2
-            Param.Append("<add key=""" & Keys(I) & """ value=""" & System.Security.SecurityElement.Escape(Keys(I + 1)) & """ />")
+            Param.Append("<add key=""" & Keys(I) & """ value=""" & System.Security.SecurityElement.Escape(Keys(I + 1).Replace("{dir}", Folder)) & """ />")
         Next
         File.WriteAllText(ParamFile, Param.Append("</appSettings></configuration>").ToString())
         Environment("MONO_IOMAP") = "all"
