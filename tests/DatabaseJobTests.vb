@@ -120,7 +120,7 @@ Public Class DatabaseJobTests
         End Using
         Dim Records = Monitoring.Records()
         Assert.Equal({"DISKREPORT", "TOOLVERSIONS", "DATACHECK"}, Records.Select(Function(R) R("progname")))
-        Assert.Matches("^/;\w+;.*;\d+;\d+;\d+\r\n", Records(0)("message"))
+        Assert.Matches("(?m)^/;\w+;[^;]*;\w+;\d+;\d+;\d+\r$", Records(0)("message"))
     End Sub
 
     <Fact>
