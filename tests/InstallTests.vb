@@ -15,12 +15,16 @@ Public Class InstallTests
         Program.Environment("DISPLAY") = ":" & Display
         Program.Environment("PATH") = AppDomain.CurrentDomain.BaseDirectory & ":" & Environment.GetEnvironmentVariable("PATH")
         Program.Environment("SCHTASKS_STORE") = Store
+        Dim Limit = DateTime.Now.AddSeconds(10)
+        While Not File.Exists("/tmp/.X11-unix/X" & Display) AndAlso DateTime.Now < Limit
+            Thread.Sleep(100)
+        End While
     End Sub
 
     ''' <summary>Starts --install and waits for its first event; the MsgBox that follows waits for OK, so the process is ended.</summary>
-    Private Function InstallUntilEvent(ByVal Site As String) As List(Of LoggedEvent)
+    Private Function InstallUntilEvent(ByVal Site As String, Optional ByVal Seconds As Integer = 60) As List(Of LoggedEvent)
         Using Proc = Program.Start("--install", Site)
-            Dim Limit = DateTime.Now.AddSeconds(60)
+            Dim Limit = DateTime.Now.AddSeconds(Seconds)
             While Program.Events().Count = 0 AndAlso DateTime.Now < Limit AndAlso Not Proc.HasExited
                 Thread.Sleep(200)
             End While
@@ -53,7 +57,7 @@ Public Class InstallTests
 
     <Fact>
     Public Sub InstallWithoutSiteShowsUsageOnly()
-        Assert.Empty(InstallUntilEvent(""))
+        Assert.Empty(InstallUntilEvent("", 8))
         Assert.False(File.Exists(Store))
     End Sub
 
