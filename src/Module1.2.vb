@@ -245,7 +245,7 @@ Module Module1
             ' unknown-order one, keep the module value of 1.
             CategoryID = 50
         ElseIf Ordre = "CuTimeOut" And SignalTimeOut And Paramètre.Adresse_IP_BDD <> "" Then
-            DetailPlateau = New select_SQL("SELECT distinct(x_id_plateau), left(x_adr_pilulier, length(x_adr_pilulier)-4) AS x_adr FROM f_liste WHERE x_id_plateau<>0 AND x_etat='V' or x_etat='W' ORDER BY x_id_plateau", 30)
+            DetailPlateau = New select_SQL("SELECT distinct(x_id_plateau), left(x_adr_pilulier, length(x_adr_pilulier)-4) AS x_adr FROM f_liste WHERE x_id_plateau<>0 AND (x_etat='V' or x_etat='W') ORDER BY x_id_plateau", 30)
             Cueillette = Cueillette & "_" & DetailPlateau.Data.Rows.Count.ToString & "p.txt"
             EtatPulse = "E"
             Sujet = "Cueillette " & SiteDec & " Alerte Timeout (" & DetailPlateau.Data.Rows.Count.ToString & " plateaux restants)"

@@ -470,7 +470,7 @@ Module Module1
             End Using
 
         ElseIf Category = Category_Id.Cueillette AndAlso ModuleS Then
-            Using select_item As New select_SQL("SELECT distinct(x_id_plateau), left(x_adr_pilulier, length(x_adr_pilulier)-4) AS x_adr FROM f_liste WHERE x_id_plateau<>0 AND x_etat='V' or x_etat='W' ORDER BY x_id_plateau", 30)
+            Using select_item As New select_SQL("SELECT distinct(x_id_plateau), left(x_adr_pilulier, length(x_adr_pilulier)-4) AS x_adr FROM f_liste WHERE x_id_plateau<>0 AND (x_etat='V' or x_etat='W') ORDER BY x_id_plateau", 30)
                 Return select_item.Data.Rows.Count.ToString() & " plateaux restants"
             End Using
         End If

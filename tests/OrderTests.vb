@@ -67,6 +67,16 @@ Public Class OrderTests
     End Sub
 
     <Fact>
+    Public Sub CueilletteTimeOutCountsThePlatesLeftOnModuleSSites()
+        Db.Execute("INSERT INTO f_liste (x_etat, x_id_plateau, x_adr_pilulier) VALUES ('V', 3, 'P03-0001'), ('W', 4, 'P04-0001'), ('W', 0, 'P00-0001'), ('S', 5, 'P05-0001')")
+        Using Program As New ProgramRun(Db)
+            Assert.Equal(0, Program.Run("DortavioS1_CuTimeOut"))
+            Dim Heartbeat = Monitoring.Records().Single()
+            Assert.Equal({"E", "69", "Cueillette [1] Alerte TimeOut (2 plateaux restants)"}, {Heartbeat("etat"), Heartbeat("code"), Heartbeat("sujet")})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub UnknownOrderSendsStateZ()
         Using Program As New ProgramRun(Db)
             Assert.Equal(0, Program.Run("Site1_Nimporte"))
