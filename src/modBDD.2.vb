@@ -415,7 +415,7 @@ Public Module modBDD
         Dim salt As String = BCrypt.Net.BCrypt.GenerateSalt()
         Dim PassHash As String = BCrypt.Net.BCrypt.HashPassword(CurrentUser.code_pin, salt)
 
-        mySQL_User = New select_SQL("SELECT x_pk, x_passwd_web FROM f_user WHERE x_email = '" & Protect_Field(CurrentUser.adresse_mail) & "';")
+        mySQL_User = New select_SQL("SELECT x_pk, x_passwd_web FROM f_user WHERE x_email = '" & Protect_Field(CurrentUser.adresse_mail) & "' AND x_email <> '';")
         If mySQL_User.Data.Rows.Count > 0 Then
 
             'Update transaction
@@ -451,7 +451,7 @@ Public Module modBDD
 
             Try
                 'Remove eco profil user (active info from airweb)
-                ExecSQL(String.Format("DELETE FROM f_user WHERE x_user LIKE '%{0}%' AND x_profil IN ('ADMIN', 'ECO-DEX', 'TECH');", Protect_Field(CurrentUser.nom.ToLower())), 30)
+                ExecSQL(String.Format("DELETE FROM f_user WHERE x_user = '{0}' AND x_profil IN ('ADMIN', 'ECO-DEX', 'TECH');", Protect_Field(CurrentUser.prenom & " " & CurrentUser.nom, 20)), 30)
             Catch ex As Exception
             End Try
 

@@ -417,7 +417,7 @@ Public Module modBDD
         mainhash = BCrypt.Net.BCrypt.HashPassword(CurrentUser.code_pin, salt)
 
         ' Vérif si l'utilisateur existe déja
-        RSQL = New modBDD.select_SQL("SELECT x_pk, x_is_enabled, x_passwd, x_passwd_web FROM f_user WHERE x_email = '" & Protect_Field(CurrentUser.adresse_mail, 0) & "';")
+        RSQL = New modBDD.select_SQL("SELECT x_pk, x_is_enabled, x_passwd, x_passwd_web FROM f_user WHERE x_email = '" & Protect_Field(CurrentUser.adresse_mail, 0) & "' AND x_email <> '';")
 
         If RSQL.Data.Rows.Count > 0 Then
             ' UPDATE

@@ -22,12 +22,13 @@ Public Class DatabaseJobTests
     Public Sub SyncUserInsertsDisablesReenablesAndSkipsNameConflicts()
         Db.Execute("INSERT INTO f_user (x_user, x_passwd, x_profil, x_email, x_is_enabled, x_is_temporary, x_retry) VALUES " &
                    "('Jean Old', 'x', 'ECO-DEX', 'jean@site.fr', 1, 0, 0), ('Marie Dup', 'x', 'ECO-DEX', 'marie@site.fr', 1, 0, 0), " &
-                   "('Paul Back', '----', 'ECO-DEX', 'paul@site.fr', 0, 0, 0)")
+                   "('Paul Back', '----', 'ECO-DEX', 'paul@site.fr', 0, 0, 0), ('Admin Local', 'x', 'ADMIN', '', 1, 0, 5)")
         File.WriteAllText(Monitoring.UsersFile, "[" &
             "{""id"":""1"",""prenom"":""Anne"",""nom"":""Neuve"",""adresse_mail"":""anne@site.fr"",""login"":""aneuve"",""titre"":""IDE"",""code_pin"":""1234"",""langue"":""fr_FR"",""actif"":""1"",""force_pin"":""0""}," &
             "{""id"":""2"",""prenom"":""Jean"",""nom"":""Old"",""adresse_mail"":""jean@site.fr"",""login"":""jold"",""titre"":""IDE"",""code_pin"":""1111"",""langue"":""fr_FR"",""actif"":""0"",""force_pin"":""0""}," &
             "{""id"":""3"",""prenom"":""Marie"",""nom"":""Dup"",""adresse_mail"":""autre@site.fr"",""login"":""mdup"",""titre"":""IDE"",""code_pin"":""2222"",""langue"":""fr_FR"",""actif"":""1"",""force_pin"":""0""}," &
-            "{""id"":""4"",""prenom"":""Paul"",""nom"":""Back"",""adresse_mail"":""paul@site.fr"",""login"":""pback"",""titre"":""IDE"",""code_pin"":""3333"",""langue"":""fr_FR"",""actif"":""1"",""force_pin"":""0""}]")
+            "{""id"":""4"",""prenom"":""Paul"",""nom"":""Back"",""adresse_mail"":""paul@site.fr"",""login"":""pback"",""titre"":""IDE"",""code_pin"":""3333"",""langue"":""fr_FR"",""actif"":""1"",""force_pin"":""0""}," &
+            "{""id"":""5"",""prenom"":""Luc"",""nom"":""Parti"",""adresse_mail"":"""",""login"":""lparti"",""titre"":""IDE"",""code_pin"":""4444"",""langue"":""fr_FR"",""actif"":""0"",""force_pin"":""0""}]")
         Using Program As New ProgramRun(Db)
             Assert.Equal(0, Program.Run("Site1_SyncUser"))
             Assert.Equal("V", Report("SOLDETRAUSER")("etat"))
@@ -39,6 +40,7 @@ Public Class DatabaseJobTests
         Assert.Equal("----|----|0", Db.Scalar("SELECT CONCAT_WS('|', x_passwd, x_passwd_web, x_is_enabled) FROM f_user WHERE x_email = 'jean@site.fr'"))
         Assert.Equal("marie@site.fr", Db.Scalar("SELECT GROUP_CONCAT(x_email) FROM f_user WHERE x_user = 'Marie Dup'"))
         Assert.Equal(CryptPassword("3333") & "|1|1|5", Db.Scalar("SELECT CONCAT_WS('|', x_passwd, x_is_enabled, x_is_temporary, x_retry) FROM f_user WHERE x_email = 'paul@site.fr'"))
+        Assert.Equal("x|1|", Db.Scalar("SELECT CONCAT_WS('|', x_passwd, x_is_enabled, x_service) FROM f_user WHERE x_user = 'Admin Local'"))
     End Sub
 
     <Fact>
