@@ -795,7 +795,7 @@ Module Module1
                 EventLogInfo(Report.ToString(), 23, 4)
                 Return
             End If
-            CheckReport = RunDataChecks(LoadDataChecks(Disabled), Disabled, Connexion.ConnectionString)
+            CheckReport = RunDataChecks(LoadDataChecks(Disabled), Disabled, MySQLStrBuild.ConnectionString)
             Etat = DataCheckState(CheckReport)
             DescribeDataCheck(CheckReport, Report)
             Send_Json_Report(NewUrl, Token, Poste, "DATACHECK", DataCheckJson(CheckReport), Etat)

@@ -21,9 +21,9 @@ Public Module modBDD
             MySQLStrBuild.CharacterSet = "utf8"
             MySQLStrBuild.ConvertZeroDateTime = True
             MySQLStrBuild.AllowUserVariables = True
-            MySQLStrBuild.PersistSecurityInfo = True
-            MySQLStrBuild.SslMode = MySqlSslMode.None
-            MySQLStrBuild.AllowPublicKeyRetrieval = True
+            MySQLStrBuild.PersistSecurityInfo = False
+            MySQLStrBuild.SslMode = MySqlSslMode.Preferred
+            MySQLStrBuild.AllowPublicKeyRetrieval = False
 
             Connexion.ConnectionString = MySQLStrBuild.ToString
 

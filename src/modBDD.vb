@@ -28,9 +28,9 @@ Public Module modBDD
                 .CharacterSet = "utf8",
                 .ConvertZeroDateTime = True,
                 .AllowUserVariables = True,
-                .PersistSecurityInfo = True,
-                .SslMode = MySqlSslMode.None,
-                .AllowPublicKeyRetrieval = True
+                .PersistSecurityInfo = False,
+                .SslMode = MySqlSslMode.Preferred,
+                .AllowPublicKeyRetrieval = False
             }
 
             Connexion.ConnectionString = MySQLStrBuild.ToString
