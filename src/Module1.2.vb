@@ -458,14 +458,14 @@ Module Module1
             "progname=DISKREPORT",
             "progversion=" & ExeVersion
         }
-        Dim response As System.Net.HttpWebResponse
+        Dim response As System.Net.HttpWebResponse = Nothing
         Try
             MessageLog.Append("Send disk report to the Monitoring" & Chr(13) & Chr(10))
             response = Compose_HTTP_Request(ReportUrl, ParamList)
             ' Only 201 Created counts as success for report.php. Failures from the call itself
             ' arrive as HttpQueryException.
             If response.StatusCode <> HttpStatusCode.Created Then
-                Throw New WebException("Bad Status code return: " & response.StatusCode)
+                Throw New HttpQueryException("Bad Status code return: " & response.StatusCode, Nothing)
             Else
                 MessageLog.Append("Execute with success")
                 EventLogInfo(MessageLog.ToString(), 19, 3)
@@ -476,6 +476,8 @@ Module Module1
             MessageLog.Append("Erreur Token ou poste " & Chr(13) & Chr(10))
             EventLogErr(MessageLog.ToString(), 19, 3)
             Console.WriteLine(ex.Message)
+        Finally
+            If response IsNot Nothing Then response.Close()
         End Try
     End Sub
 
@@ -717,13 +719,14 @@ Module Module1
 
         Try
             MessageLog.Append("Send user notification to the Monitoring" & Chr(13) & Chr(10))
-            Dim response As System.Net.HttpWebResponse = Compose_HTTP_Request(ReportUrl, ParamList)
+            Using response As System.Net.HttpWebResponse = Compose_HTTP_Request(ReportUrl, ParamList)
             If response.StatusCode <> HttpStatusCode.Created Then
-                Throw New WebException("Bad Status code return: " & response.StatusCode)
+                Throw New HttpQueryException("Bad Status code return: " & response.StatusCode, Nothing)
             Else
                 MessageLog.Append("Execute with success")
                 EventLogInfo(MessageLog.ToString(), 12, 3)
             End If
+            End Using
         Catch ex As HttpQueryException
             MessageLog.Append("Message: " & ex.Message & Chr(13) & Chr(10))
             MessageLog.Append("Token: " & If(String.IsNullOrEmpty(Token), "", "****") & Chr(13) & Chr(10))
@@ -740,8 +743,8 @@ Module Module1
     Private Sub Sync_User_request(Url As String, Token As String, Poste As String, Etat As String, Message As String, Sujet As String)
         ' Synchro the user from the monitoring to the local database
         Dim request As System.Net.HttpWebRequest
-        Dim response_json As System.Net.HttpWebResponse
-        Dim response_report As System.Net.HttpWebResponse
+        Dim response_json As System.Net.HttpWebResponse = Nothing
+        Dim response_report As System.Net.HttpWebResponse = Nothing
         Dim cred As NetworkCredential
         Dim resp_stream As IO.Stream
         Dim content As String
@@ -864,6 +867,8 @@ Module Module1
                     EventLogErr(MessageLog.ToString(), 9, 1)
                     Console.WriteLine("Error sending to the monitoring, check event log")
                 End If
+            Finally
+                If response_json IsNot Nothing Then response_json.Close()
             End Try
             ' The report is sent even when the sync above failed, because the two Try blocks
             ' are independent.
@@ -871,7 +876,7 @@ Module Module1
                 MessageLog.Append("Send user notification to the Monitoring" & Chr(13) & Chr(10))
                 response_report = Compose_HTTP_Request(ReportUrl, ParamList)
                 If response_report.StatusCode <> HttpStatusCode.Created Then
-                    Throw New WebException("Bad Status code return: " & response_report.StatusCode)
+                    Throw New HttpQueryException("Bad Status code return: " & response_report.StatusCode, Nothing)
                 Else
                     MessageLog.Append("Execute with success")
                     EventLogInfo(MessageLog.ToString(), 15, 3)
@@ -883,6 +888,8 @@ Module Module1
                 MessageLog.Append("Requete: " & string_message.Replace("token=" & Token, "token=****") & Chr(13) & Chr(10))
                 EventLogErr(MessageLog.ToString(), 15, 3)
                 Console.WriteLine(ex.Message)
+            Finally
+                If response_report IsNot Nothing Then response_report.Close()
             End Try
         End If
     End Sub
@@ -894,7 +901,7 @@ Module Module1
         MessageLog.Append("Etat: " & Etat & Chr(13))
         MessageLog.Append("Message: " & Message & Chr(13))
         Dim request As System.Net.HttpWebRequest
-        Dim response As System.Net.HttpWebResponse
+        Dim response As System.Net.HttpWebResponse = Nothing
         Dim cred As NetworkCredential
         Dim resp_stream As IO.Stream
         Dim Content As String
@@ -980,6 +987,8 @@ Module Module1
                     EventLogErr(MessageLog.ToString(), 8, 3)
                     Console.WriteLine("Error sending to the monitoring, check event log")
                 End If
+            Finally
+                If response IsNot Nothing Then response.Close()
             End Try
         End If
     End Sub
@@ -996,7 +1005,7 @@ Module Module1
         MessageLog.Append("Message: " & Message & Chr(13))
 
         Dim request As System.Net.HttpWebRequest
-        Dim response As System.Net.HttpWebResponse
+        Dim response As System.Net.HttpWebResponse = Nothing
         Dim cred As NetworkCredential
         Dim resp_stream As IO.Stream
         Dim Content As String
@@ -1090,6 +1099,8 @@ Module Module1
                     EventLogErr(MessageLog.ToString(), EventId, CategoryId)
                     Console.WriteLine("Error sending to the monitoring, check event log")
                 End If
+            Finally
+                If response IsNot Nothing Then response.Close()
             End Try
         End If
     End Sub

@@ -659,7 +659,7 @@ Module Module1
         Dim AllEquipmentInventory As DriveInfo() = DriveInfo.GetDrives()
         Dim Message As String = ""
         Dim NewUrl As String
-        Dim Response As HttpWebResponse
+        Dim Response As HttpWebResponse = Nothing
         Dim ReportHeaders As List(Of String)
 
         ' Send to the monitoring
@@ -712,7 +712,7 @@ Module Module1
             Response = Compose_HTTP_Request(NewUrl, ReportHeaders)
             ' Only 201 Created counts as success.
             If Response.StatusCode <> HttpStatusCode.Created Then
-                Throw New System.Net.WebException("Bad Status code return: " & CInt(Response.StatusCode))
+                Throw New HttpQueryException("Bad Status code return: " & CInt(Response.StatusCode), Nothing)
             End If
             MessageLog.Append("Execute with success")
             EventLogInfo(MessageLog.ToString(), 19, 3)
@@ -732,6 +732,8 @@ Module Module1
             End If
             EventLogErr(MessageLog.ToString(), 19, 3)
             Console.WriteLine(ex.Message)
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
     End Sub
 
@@ -860,7 +862,7 @@ Module Module1
         Dim PurgeProdListeItem As Integer = 365
         Dim IncNumber As Integer = 1
         Dim NewUrl As String
-        Dim Response As HttpWebResponse
+        Dim Response As HttpWebResponse = Nothing
         Dim sPurgePath As String
         Dim ByteArray As Byte()
         Dim ReportHeaders As List(Of String) = New List(Of String) From {
@@ -1108,7 +1110,7 @@ Module Module1
             MessageLog.Append("Send user notification to the Monitoring" & vbCrLf)
             Response = Compose_HTTP_Request(NewUrl, ReportHeaders)
             If Response.StatusCode <> HttpStatusCode.Created Then
-                Throw New System.Net.WebException("Bad Status code return: " & CInt(Response.StatusCode))
+                Throw New HttpQueryException("Bad Status code return: " & CInt(Response.StatusCode), Nothing)
             End If
             MessageLog.Append("Execute with success")
             EventLogInfo(MessageLog.ToString(), 12, 3)
@@ -1118,6 +1120,8 @@ Module Module1
             MessageLog.Append("Erreur Token ou poste " & vbCrLf)
             EventLogErr(MessageLog.ToString(), 12, 3)
             Console.WriteLine(ex.Message)
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
 
     End Sub
@@ -1139,7 +1143,7 @@ Module Module1
 
         ' Prepare le post HTTP
         Dim Request As Net.HttpWebRequest
-        Dim Response As Net.HttpWebResponse
+        Dim Response As Net.HttpWebResponse = Nothing
         Dim AuthInfo As Net.NetworkCredential
         Dim Writer As System.IO.Stream
         Dim Reader As System.IO.StreamReader
@@ -1269,6 +1273,8 @@ Module Module1
                 EventLogErr(MessageLog.ToString(), 9, 1)
                 Console.WriteLine("Error sending to the monitoring, check event log")
             End If
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
 
         ' The notification is sent even when the user sync above failed.
@@ -1276,7 +1282,7 @@ Module Module1
             MessageLog.Append("Send user notification to the Monitoring" & vbCrLf)
             Response = Compose_HTTP_Request(NewUrl, ReportHeaders)
             If Response.StatusCode <> HttpStatusCode.Created Then
-                Throw New System.Net.WebException("Bad Status code return: " & CInt(Response.StatusCode))
+                Throw New HttpQueryException("Bad Status code return: " & CInt(Response.StatusCode), Nothing)
             End If
             MessageLog.Append("Execute with success")
             EventLogInfo(MessageLog.ToString(), 15, 3)
@@ -1287,6 +1293,8 @@ Module Module1
             MessageLog.Append("Requete: " + DataString + vbCrLf)
             EventLogErr(MessageLog.ToString(), 15, 3)
             Console.WriteLine(ex.Message)
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
 
     End Sub
@@ -1303,7 +1311,7 @@ Module Module1
 
         ' Prepare le post HTTP
         Dim Request As Net.HttpWebRequest
-        Dim Response As Net.HttpWebResponse
+        Dim Response As Net.HttpWebResponse = Nothing
         Dim AuthInfo As Net.NetworkCredential
         Dim Writer As System.IO.Stream
         Dim Reader As System.IO.StreamReader
@@ -1401,6 +1409,8 @@ Module Module1
                 EventLogErr(MessageLog.ToString(), 8, 3)
                 Console.WriteLine("Error sending to the monitoring, check event log")
             End If
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
     End Sub
 
@@ -1415,7 +1425,7 @@ Module Module1
 
         ' Prepare le post HTTP
         Dim Request As Net.HttpWebRequest
-        Dim Response As Net.HttpWebResponse
+        Dim Response As Net.HttpWebResponse = Nothing
         Dim AuthInfo As Net.NetworkCredential
         Dim Writer As System.IO.Stream
         Dim Reader As System.IO.StreamReader
@@ -1516,6 +1526,8 @@ Module Module1
                 EventLogErr(MessageLog.ToString(), EventId, CategoryId)
                 Console.WriteLine("Error sending to the monitoring, check event log")
             End If
+        Finally
+            If Response IsNot Nothing Then Response.Close()
         End Try
     End Sub
 

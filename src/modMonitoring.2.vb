@@ -18,7 +18,7 @@ Module modMonitoring
         ' Posts one status report as a form body and logs each step to CurLog. Returns True on
         ' every path that does not throw, so failures show only in CurLog.
         Dim request As HttpWebRequest
-        Dim response As HttpWebResponse
+        Dim response As HttpWebResponse = Nothing
         Dim responseStream As Stream
         Dim responseReader As StreamReader
         Dim credential As NetworkCredential
@@ -29,8 +29,8 @@ Module modMonitoring
             "token=" + Token,
             "poste=" + Poste,
             "etat=" + Etat.ToString,
-            "message=" + Message,
-            "sujet=" + Sujet,
+            "message=" + WebUtility.UrlEncode(Message),
+            "sujet=" + WebUtility.UrlEncode(Sujet),
             "progname=" + AppName,
             "progversion=" + ExeVersion
             }
@@ -128,6 +128,8 @@ Module modMonitoring
                 CurLog.Append("Erreur envoi des informations de monitoring: " & ex.Message & vbCrLf)
                 CurLog.Append("Statut: " & ex.Status.ToString & vbCrLf)
             End If
+        Finally
+            If response IsNot Nothing Then response.Close()
         End Try
 
         Return True

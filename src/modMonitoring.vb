@@ -10,18 +10,18 @@ Module modMonitoring
     ''' </summary>
     Public Function Send_Backup_Request(Url As String, Token As String, Poste As String, Etat As String, Message As String, Sujet As String, AppName As String, ByRef CurLog As StringBuilder) As Boolean
         Dim oReq As HttpWebRequest
-        Dim oResp As HttpWebResponse
+        Dim oResp As HttpWebResponse = Nothing
         Dim oResponseStream As Stream
         Dim oReponse As String
 
-        ' Values are joined as given and are not URL-encoded. The server reads any &, = or +
-        ' inside a value as form syntax.
+        ' The message and subject are URL-encoded, so an &, = or + inside them stays part of
+        ' the value.
         Dim lstparam As New List(Of String) From {
             "token=" & Token,
             "poste=" & Poste,
             "etat=" & Etat.ToString,
-            "message=" & Message,
-            "sujet=" & Sujet,
+            "message=" & WebUtility.UrlEncode(Message),
+            "sujet=" & WebUtility.UrlEncode(Sujet),
             "progname=" & AppName,
             "progversion=" & ExeVersion}
 
@@ -128,6 +128,8 @@ Module modMonitoring
                     CurLog.Append("Erreur envoi des informations de monitoring: " & ex.Message & vbCrLf)
                     CurLog.Append("Statut: " & ex.Status.ToString & vbCrLf)
                 End If
+            Finally
+                If oResp IsNot Nothing Then oResp.Close()
             End Try
         End If
 
