@@ -6,8 +6,9 @@ Imports Xunit
 Public Class InstallTests
     Implements IDisposable
 
-    Private ReadOnly Display As Integer = 100 + New Random().Next(800)
-    Private ReadOnly Xvfb As Process = Process.Start(New ProcessStartInfo("Xvfb", ":" & Display & " -screen 0 1024x768x24") With {.UseShellExecute = False})
+    ' Xvfb takes a free display itself and writes its number once it accepts connections.
+    Private ReadOnly Xvfb As Process = Process.Start(New ProcessStartInfo("Xvfb", "-displayfd 1 -screen 0 1024x768x24") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+    Private ReadOnly Display As String = Xvfb.StandardOutput.ReadLine()
     Private ReadOnly Program As New ProgramRun(Nothing)
     Private ReadOnly Store As String = Path.Combine(Program.Folder, "tasks.csv")
 
@@ -15,10 +16,6 @@ Public Class InstallTests
         Program.Environment("DISPLAY") = ":" & Display
         Program.Environment("PATH") = AppDomain.CurrentDomain.BaseDirectory & ":" & Environment.GetEnvironmentVariable("PATH")
         Program.Environment("SCHTASKS_STORE") = Store
-        Dim Limit = DateTime.Now.AddSeconds(10)
-        While Not File.Exists("/tmp/.X11-unix/X" & Display) AndAlso DateTime.Now < Limit
-            Thread.Sleep(100)
-        End While
     End Sub
 
     ''' <summary>Starts --install and waits for its first event; the MsgBox that follows waits for OK, so the process is ended.</summary>
