@@ -104,7 +104,7 @@ Module Module1
     ' MailCueillette --install <Site> : installe ou met a jour les taches
     ' planifiees Median\MailCueillette-* et liste les anciennes taches
     ' MailCueillette / task-sync-users.ps1 a supprimer a la main.
-    ' Resultat dans le journal et un MsgBox (BR MC-1)
+    ' Resultat dans le journal et un MsgBox
     Private Sub InstallTasks(ByVal Site As String)
         Dim ExePath As String = Reflection.Assembly.GetExecutingAssembly().Location
         Dim AutoUpdatePath As String = IO.Path.Combine(IO.Path.GetDirectoryName(ExePath), "mc-autoupdate.ps1")
@@ -120,7 +120,7 @@ Module Module1
             Return
         End If
 
-        ' MC-BR10 : debloque les fichiers avant de creer les taches (MC-BR11)
+        ' Debloque les fichiers avant de creer les taches
         UnblockInstallFiles(IO.Path.GetDirectoryName(ExePath), Report)
 
         ' CreateTask is called before the And, and And does not short-circuit, so every task is
@@ -143,7 +143,7 @@ Module Module1
             Success = False
         End If
 
-        ' MC-BR9 : vue de l'observateur d'evenements
+        ' Vue de l'observateur d'evenements
         InstallEventViewerView(Report)
 
         ' These tasks are only listed, never deleted.
@@ -169,7 +169,7 @@ Module Module1
         End If
     End Sub
 
-    ' MC-BR10 : supprime la marque Internet (mark of the web) ajoutee au
+    ' Supprime la marque Internet (mark of the web) ajoutee au
     ' telechargement de MailCueillette.zip, sur tous les fichiers du dossier
     Private Sub UnblockInstallFiles(ByVal InstallDir As String, ByVal Report As StringBuilder)
         Dim Unblocked As Integer = 0
@@ -203,7 +203,7 @@ Module Module1
         End If
     End Sub
 
-    ' MC-BR9 : affichage personnalise de l'observateur d'evenements, fichier
+    ' Affichage personnalise de l'observateur d'evenements, fichier
     ' statique sous %ProgramData%
     Private Sub InstallEventViewerView(ByVal Report As StringBuilder)
         Dim ViewPath As String = IO.Path.Combine(
@@ -230,7 +230,7 @@ Module Module1
     End Sub
 
     ' Cree une tache planifiee via schtasks.exe, tache "Median" comme toutes
-    ' les autres de MailCueillette, RU SYSTEM (MC-BR3)
+    ' les autres de MailCueillette, RU SYSTEM
     Private Function CreateTask(ByVal TaskName As String, ByVal Schedule As String,
                                 ByVal Program As String, ByVal Argument As String,
                                 ByVal Report As StringBuilder) As Boolean
@@ -815,7 +815,7 @@ Module Module1
     End Sub
 
     ' Send_Json_Report POST un rapport JSON de MailCueillette vers le
-    ' monitoring, comme un heartbeat, progname personnalise (BR106)
+    ' monitoring, comme un heartbeat, progname personnalise
     Private Sub Send_Json_Report(ByVal UrlReport As String, ByVal Token As String, ByVal Poste As String, ByVal Progname As String, ByVal Json As String, Optional ByVal Etat As String = "V")
         Dim ReportHeaders As List(Of String) = New List(Of String) From {
             "token=" & Token,
@@ -1658,7 +1658,7 @@ Module Module1
             HasError = True
         End If
         If Not EventLogReady Then
-            ' Source of event not configured yet: fallback to console output (IU-BR116)
+            ' Source of event not configured yet: fallback to console output
             Console.WriteLine(Message)
             Return
         End If
