@@ -68,7 +68,7 @@ Module Module1
             Run()
         Catch ex As Exception
             MessageLog.Append(vbCrLf & "Unexpected error: " & ex.ToString() & vbCrLf)
-            EventLogErr(MessageLog.ToString(), 1, 3)
+            EventLogErr(MessageLog.ToString(), Event_Id.General, Category_Id.System)
         End Try
         ' This is reached only when Run returns normally. Every Quit() leaves through
         ' Environment.Exit instead.
@@ -160,10 +160,10 @@ Module Module1
         ' Warnings from unblocking and from the Event Viewer view do not change Success. Only
         ' CreateTask and the missing AutoUpdate script do.
         If Success Then
-            EventLogInfo(MessageLog.ToString(), 1, 3)
+            EventLogInfo(MessageLog.ToString(), Event_Id.General, Category_Id.System)
             MsgBox(Report.ToString(), MsgBoxStyle.Information, ProgramName)
         Else
-            EventLogErr(MessageLog.ToString(), 1, 3)
+            EventLogErr(MessageLog.ToString(), Event_Id.General, Category_Id.System)
             MsgBox(Report.ToString() & vbCrLf & "Lancer MailCueillette.exe --install en administrateur.",
                    MsgBoxStyle.Critical, ProgramName)
         End If
@@ -325,10 +325,10 @@ Module Module1
                 InitBDD()
                 CheckBDD()
             Catch ex As InvalidOperationException
-                EventLogErr("Error: System.InvalidOperationException" & vbCrLf & vbCrLf & ex.Message, 1, 3)
+                EventLogErr("Error: System.InvalidOperationException" & vbCrLf & vbCrLf & ex.Message, Event_Id.General, Category_Id.System)
                 Quit()
             Catch ex As Exception
-                EventLogErr("Error: " & ex.Message, 5, 4)
+                EventLogErr("Error: " & ex.Message, Event_Id.Database, Category_Id.Database)
                 Quit()
             End Try
         End If
@@ -396,7 +396,7 @@ Module Module1
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
             ElseIf SecurityProtol = "1.3" Then
                 MessageLog.Append("TlsVersion: 1.3" & vbCrLf)
-                ServicePointManager.SecurityProtocol = CType(12288, SecurityProtocolType)
+                ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls13
             Else
                 MessageLog.Append("TlsVersion: System Default (unmatch " & SecurityProtol & ")" & vbCrLf)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
@@ -414,7 +414,7 @@ Module Module1
             Save_State(Cueillette, Poste)
             Upload_Fichier(Cueillette, PosteWithEquipment, Equipment)
         Catch ex As System.IO.IOException
-            EventLogErr("Error: System.IO.IOException" & vbCrLf & vbCrLf & ex.Message, 1, 3)
+            EventLogErr("Error: System.IO.IOException" & vbCrLf & vbCrLf & ex.Message, Event_Id.General, Category_Id.System)
             Quit()
         End Try
 
@@ -529,68 +529,68 @@ Module Module1
                 EtatPulse = "W"
                 Sujet = "Point d'arrêt"
                 Message = "Point d'arrêt"
-                EventId = 90
-                CategoryId = 3
+                EventId = Event_Id.PointArret
+                CategoryId = Category_Id.System
             ElseIf Ordre = "ErrOnduleur" Then
                 EtatPulse = "E"
                 Sujet = "Perte alimentation serveur"
                 Message = "Perte de l'alimentation du serveur"
-                EventId = 91
-                CategoryId = 1
+                EventId = Event_Id.ErrOnduleur
+                CategoryId = Category_Id.General
             ElseIf Ordre = "Presence" Then
                 EtatPulse = "P"
                 Sujet = "Envoi notification de présence"
                 Message = "Notification de présence"
-                EventId = 2
-                CategoryId = 2
+                EventId = Event_Id.Presence
+                CategoryId = Category_Id.Presence
             ElseIf Ordre = "Maintenance" Then
                 EtatPulse = "M"
                 Sujet = "Maintenance équipement en cours"
                 Message = "Notification de maintenance en cours"
-                EventId = 3
-                CategoryId = 1
+                EventId = Event_Id.DebutMaintenance
+                CategoryId = Category_Id.General
             ElseIf Ordre = "FinMaintenance" Then
                 EtatPulse = "V"
                 Sujet = "Maintenance équipement terminée"
                 Message = "Notification de maintenance terminée"
-                EventId = 4
-                CategoryId = 1
+                EventId = Event_Id.FinMaintenance
+                CategoryId = Category_Id.General
             ElseIf Ordre = "SyncUser" Then
                 EtatPulse = "V"
                 Sujet = "Synchronisation Utilisateur"
                 Message = "Notification synchronisation des utilisateurs"
-                EventId = 15
-                CategoryId = 3
+                EventId = Event_Id.SyncUser
+                CategoryId = Category_Id.System
             ElseIf Ordre = "BackupOk" Then
                 EtatPulse = "V"
                 Sujet = "Synchronisation Backup"
                 Message = "Le backup a été réalisé avec succès"
-                EventId = 8
-                CategoryId = 3
+                EventId = Event_Id.Backup
+                CategoryId = Category_Id.System
             ElseIf Ordre = "BackupFail" Then
                 EtatPulse = "E"
                 Sujet = "Synchronisation Backup"
                 Message = "Le backup a échoué"
-                EventId = 8
-                CategoryId = 3
+                EventId = Event_Id.Backup
+                CategoryId = Category_Id.System
             ElseIf Ordre = "BackupPurge" Then
                 EtatPulse = "V"
                 Sujet = "Backup log echange automate"
                 Message = "Backup automate realisé avec succes"
-                EventId = 12
-                CategoryId = 3
+                EventId = Event_Id.PurgeBackup
+                CategoryId = Category_Id.System
             ElseIf Ordre = "MwUpdateFail" Then
                 EtatPulse = "E"
                 Sujet = "Echec mise à jour MedianWeb"
                 Message = "Echec de la mise à jour de MedianWeb, vérifier le service de mise à jour"
-                EventId = 9
-                CategoryId = 1
+                EventId = Event_Id.UpdateFail
+                CategoryId = Category_Id.General
             ElseIf Ordre = "McUpdateFail" Then
                 EtatPulse = "E"
                 Sujet = "Echec mise à jour MailCueillette"
                 Message = "Echec de la mise à jour de MailCueillette, version précédente restaurée, voir autoupdate.log"
-                EventId = 9
-                CategoryId = 1
+                EventId = Event_Id.UpdateFail
+                CategoryId = Category_Id.General
             Else
                 ' CategoryId keeps its previous value here. Orders handled only by the dispatch
                 ' below, such as SystemCheck, DataCheck, ToolVersions, ProductionStats,
@@ -599,7 +599,7 @@ Module Module1
                 EtatPulse = "Z"
                 Sujet = "Appel MailCueillette non définit"
                 Message = "La cueillette en état inconnu, ordre: " & Ordre
-                EventId = 99
+                EventId = Event_Id.Inconnu
             End If
         End If
 
@@ -613,7 +613,7 @@ Module Module1
         ' which send nothing.
         If String.IsNullOrEmpty(UrlMonitoring) Then
             MessageLog.Append("L'URL de monitoring n'est pas renseigné dans la base")
-            EventLogInfo(MessageLog.ToString(), 1)
+            EventLogInfo(MessageLog.ToString(), Event_Id.General)
             Return
         End If
 
@@ -715,7 +715,7 @@ Module Module1
                 Throw New HttpQueryException("Bad Status code return: " & CInt(Response.StatusCode), Nothing)
             End If
             MessageLog.Append("Execute with success")
-            EventLogInfo(MessageLog.ToString(), 19, 3)
+            EventLogInfo(MessageLog.ToString(), Event_Id.ServeurCheck, Category_Id.System)
         Catch ex As HttpQueryException
             MessageLog.Append("Url: " & NewUrl & vbCrLf)
             MessageLog.Append("Message: " & ex.Message & vbCrLf)
@@ -730,7 +730,7 @@ Module Module1
                     End If
                 End If
             End If
-            EventLogErr(MessageLog.ToString(), 19, 3)
+            EventLogErr(MessageLog.ToString(), Event_Id.ServeurCheck, Category_Id.System)
             Console.WriteLine(ex.Message)
         Finally
             If Response IsNot Nothing Then Response.Close()
@@ -749,9 +749,9 @@ Module Module1
                 Dim Line As String = "  [" & Entry.Kind & "] " & If(Entry.Instance, Entry.Folder) & " : "
                 If Entry.Error IsNot Nothing Then
                     Report.Append(Line & "ERREUR " & Entry.Error & vbCrLf)
-                ElseIf Entry.Kind = "plc" Then
+                ElseIf Entry.Kind = KindPlc Then
                     Report.Append(Line & "port " & Entry.Port & " activé " & Entry.Modified & " checksum " & Entry.Checksum & " TwinCAT " & Entry.Runtime & vbCrLf)
-                ElseIf Entry.Kind = "robot" Then
+                ElseIf Entry.Kind = KindRobot Then
                     Report.Append(Line & Entry.RobotName & " " & Entry.SoftwareVersion & " archive " & Entry.ArchiveDate & " (" & Entry.Archive & ")" & vbCrLf)
                 Else
                     ' Sha256 must hold at least 12 characters for this Substring.
@@ -761,9 +761,9 @@ Module Module1
             If Inventory.Count = 0 Then Report.Append("  aucun outil trouvé" & vbCrLf)
             Send_Json_Report(NewUrl, Token, Poste, "TOOLVERSIONS", ToolVersionsJson(Inventory))
             Report.Append("Envoyé au monitoring" & vbCrLf)
-            EventLogInfo(Report.ToString(), 21, 3)
+            EventLogInfo(Report.ToString(), Event_Id.ToolVersions, Category_Id.System)
         Catch ex As Exception
-            Log_Report_Failure(Report, NewUrl, ex, 21, FailSafe)
+            Log_Report_Failure(Report, NewUrl, ex, Event_Id.ToolVersions, FailSafe)
         End Try
     End Sub
 
@@ -778,7 +778,7 @@ Module Module1
             Console.WriteLine("PRODSTATS: " & Json)
             Send_Json_Report(NewUrl, Token, Poste, "PRODSTATS", Json)
         Catch ex As Exception
-            Log_Report_Failure(Report, NewUrl, ex, 22, FailSafe)
+            Log_Report_Failure(Report, NewUrl, ex, Event_Id.ProductionStats, FailSafe)
         End Try
     End Sub
 
@@ -794,7 +794,7 @@ Module Module1
             ' "*" turns off every check. The skip is logged as information, and nothing is sent.
             If Disabled.Contains("*") Then
                 Report.Append("DataCheckDisabled=* : contrôle des données désactivé sur ce site" & vbCrLf)
-                EventLogInfo(Report.ToString(), 23, 4)
+                EventLogInfo(Report.ToString(), Event_Id.DataCheck, Category_Id.Database)
                 Return
             End If
             CheckReport = RunDataChecks(LoadDataChecks(Disabled), Disabled, MySQLStrBuild.ConnectionString)
@@ -805,12 +805,12 @@ Module Module1
             ' A state other than V is logged as a warning that does not count as an error, so the
             ' exit code stays 0.
             If Etat = "V" Then
-                EventLogInfo(Report.ToString(), 23, 4)
+                EventLogInfo(Report.ToString(), Event_Id.DataCheck, Category_Id.Database)
             Else
                 EventLogWarning(Report.ToString(), 23, 4, False)
             End If
         Catch ex As Exception
-            Log_Report_Failure(Report, NewUrl, ex, 23, FailSafe)
+            Log_Report_Failure(Report, NewUrl, ex, Event_Id.DataCheck, FailSafe)
         End Try
     End Sub
 
@@ -848,7 +848,7 @@ Module Module1
         If FailSafe Then
             EventLogWarning(Log.ToString(), EventId, 3, False)
         Else
-            EventLogErr(Log.ToString(), EventId, 3)
+            EventLogErr(Log.ToString(), EventId, Category_Id.System)
         End If
     End Sub
 
@@ -1113,12 +1113,12 @@ Module Module1
                 Throw New HttpQueryException("Bad Status code return: " & CInt(Response.StatusCode), Nothing)
             End If
             MessageLog.Append("Execute with success")
-            EventLogInfo(MessageLog.ToString(), 12, 3)
+            EventLogInfo(MessageLog.ToString(), Event_Id.PurgeBackup, Category_Id.System)
         Catch ex As HttpQueryException
             MessageLog.Append("Message: " & ex.Message & vbCrLf)
             MessageLog.Append("Token: " & Token & vbCrLf)
             MessageLog.Append("Erreur Token ou poste " & vbCrLf)
-            EventLogErr(MessageLog.ToString(), 12, 3)
+            EventLogErr(MessageLog.ToString(), Event_Id.PurgeBackup, Category_Id.System)
             Console.WriteLine(ex.Message)
         Finally
             If Response IsNot Nothing Then Response.Close()
@@ -1133,7 +1133,7 @@ Module Module1
         Dim NewUrl As String
 
         ' User sync events always use id 15, whatever the order set.
-        EventId = 15
+        EventId = Event_Id.SyncUser
 
         MessageLog.Append("User report" + vbCr)
         MessageLog.Append("Url: " + Url + vbCr)
@@ -1285,13 +1285,13 @@ Module Module1
                 Throw New HttpQueryException("Bad Status code return: " & CInt(Response.StatusCode), Nothing)
             End If
             MessageLog.Append("Execute with success")
-            EventLogInfo(MessageLog.ToString(), 15, 3)
+            EventLogInfo(MessageLog.ToString(), Event_Id.SyncUser, Category_Id.System)
         Catch ex As HttpQueryException
             MessageLog.Append("Message: " & ex.Message & vbCrLf)
             MessageLog.Append("Token: " & Token & vbCrLf)
             MessageLog.Append("Erreur Token ou poste " & vbCrLf)
             MessageLog.Append("Requete: " + DataString + vbCrLf)
-            EventLogErr(MessageLog.ToString(), 15, 3)
+            EventLogErr(MessageLog.ToString(), Event_Id.SyncUser, Category_Id.System)
             Console.WriteLine(ex.Message)
         Finally
             If Response IsNot Nothing Then Response.Close()
@@ -1394,19 +1394,19 @@ Module Module1
             End If
 
             MessageLog.Append("Execute with success")
-            EventLogInfo(MessageLog.ToString(), 8, 3)
+            EventLogInfo(MessageLog.ToString(), Event_Id.Backup, Category_Id.System)
         Catch ex As WebException
             If ex.Status = WebExceptionStatus.ProtocolError Then
                 MessageLog.Append("Message: " + ex.Message + vbCrLf)
                 MessageLog.Append("Token: " + Token + vbCrLf)
                 MessageLog.Append("Erreur Token ou poste " + vbCrLf)
                 MessageLog.Append("Requete: " + DataString + vbCrLf)
-                EventLogErr(MessageLog.ToString(), 8, 3)
+                EventLogErr(MessageLog.ToString(), Event_Id.Backup, Category_Id.System)
                 Console.WriteLine("Error Token or Poste, check event log")
             Else
                 MessageLog.Append("Erreur envoi des informations de monitoring: " + ex.Message + vbCrLf)
                 MessageLog.Append("Statut: " + ex.Status.ToString() + vbCrLf)
-                EventLogErr(MessageLog.ToString(), 8, 3)
+                EventLogErr(MessageLog.ToString(), Event_Id.Backup, Category_Id.System)
                 Console.WriteLine("Error sending to the monitoring, check event log")
             End If
         Finally

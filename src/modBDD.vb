@@ -247,7 +247,7 @@ Public Module modBDD
         End If
 
         MessageLog.Append("----" & vbCrLf)
-        EventLogInfo(MessageLog.ToString(), 18, 3)
+        EventLogInfo(MessageLog.ToString(), Event_Id.DbMaintenance, Category_Id.System)
     End Sub
 
     Public Sub MigrateCharsetAndCollation(ByVal DbName As String, ByVal DbColl As String, ByVal DbCharset As String, Optional ByVal Trace As Boolean = False)
@@ -280,7 +280,7 @@ Public Module modBDD
 
         If Trace Then
             MessageLog.Append("----" & vbCrLf)
-            EventLogInfo(MessageLog.ToString(), 18, 3)
+            EventLogInfo(MessageLog.ToString(), Event_Id.DbMaintenance, Category_Id.System)
         End If
     End Sub
 
@@ -349,7 +349,7 @@ Public Module modBDD
             Connexion.Open()
         Catch ex As Exception
             MessageLog.Append("Impossible de se connecter à la base de données : " & vbCrLf & vbCrLf & ex.Message & vbCrLf)
-            EventLogErr(MessageLog.ToString(), 5, 4)
+            EventLogErr(MessageLog.ToString(), Event_Id.Database, Category_Id.Database)
             Quit()
         End Try
     End Sub
