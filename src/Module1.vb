@@ -313,10 +313,10 @@ Module Module1
         End If
 
         Dim Poste As String
-        Dim PosteWithEquipment As String
-        Dim Cueillette As String
+        Dim Site As String
+        Dim Ordre As String
         Dim Equipment As String
-        Dim SecurityProtol As String
+        Dim TlsVersion As String
         Dim LastParam As String
 
         ' Check BDD connection et existance de la table
@@ -356,49 +356,49 @@ Module Module1
         If Args.Length = 3 Then
             MessageLog.Append("Arguments: 3" & vbCrLf)
             'Site
-            PosteWithEquipment = Args(1) & " " & Left(Args(2), Args(2).IndexOf("_"))
-            Poste = PosteWithEquipment
+            Site = Args(1) & " " & Left(Args(2), Args(2).IndexOf("_"))
+            Poste = Site
             ' Verify if last char is number, if numbert this is the equipment number
-            If EquipmentNumber.Contains(Right(PosteWithEquipment, 1)) Then
-                Equipment = Right(PosteWithEquipment, 1)
-                PosteWithEquipment = Left(PosteWithEquipment, PosteWithEquipment.Length - 1)
+            If EquipmentNumber.Contains(Right(Site, 1)) Then
+                Equipment = Right(Site, 1)
+                Site = Left(Site, Site.Length - 1)
             Else
                 Equipment = "1"
             End If
             ' Ordre
-            Cueillette = Mid(Args(2), Args(2).IndexOf("_") + 2)
+            Ordre = Mid(Args(2), Args(2).IndexOf("_") + 2)
         Else
             MessageLog.Append("Arguments: 2" & vbCrLf)
             'Site
-            PosteWithEquipment = Left(Args(1), Args(1).IndexOf("_"))
-            Poste = PosteWithEquipment
+            Site = Left(Args(1), Args(1).IndexOf("_"))
+            Poste = Site
             ' Recherche de l'idex de l'équipement
-            If EquipmentNumber.Contains(Right(PosteWithEquipment, 1)) Then
-                Equipment = Right(PosteWithEquipment, 1)
-                PosteWithEquipment = Left(PosteWithEquipment, PosteWithEquipment.Length - 1)
+            If EquipmentNumber.Contains(Right(Site, 1)) Then
+                Equipment = Right(Site, 1)
+                Site = Left(Site, Site.Length - 1)
             Else
                 Equipment = "1"
             End If
-            Cueillette = Mid(Args(1), Args(1).IndexOf("_") + 2)
+            Ordre = Mid(Args(1), Args(1).IndexOf("_") + 2)
         End If
 
         ' Set TLS protocl version
         ServicePointManager.Expect100Continue = True
-        SecurityProtol = Paramètre.TlsVersion
+        TlsVersion = Paramètre.TlsVersion
         ' Each branch replaces the process-wide protocol set with a single value, which then
         ' applies to every request that follows. An unknown value falls back to SystemDefault.
-        If Not String.IsNullOrEmpty(SecurityProtol) Then
-            If SecurityProtol = "1.1" Then
+        If Not String.IsNullOrEmpty(TlsVersion) Then
+            If TlsVersion = "1.1" Then
                 MessageLog.Append("TlsVersion: 1.1" & vbCrLf)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls11
-            ElseIf SecurityProtol = "1.2" Then
+            ElseIf TlsVersion = "1.2" Then
                 MessageLog.Append("TlsVersion: 1.2" & vbCrLf)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-            ElseIf SecurityProtol = "1.3" Then
+            ElseIf TlsVersion = "1.3" Then
                 MessageLog.Append("TlsVersion: 1.3" & vbCrLf)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls13
             Else
-                MessageLog.Append("TlsVersion: System Default (unmatch " & SecurityProtol & ")" & vbCrLf)
+                MessageLog.Append("TlsVersion: System Default (unmatch " & TlsVersion & ")" & vbCrLf)
                 ServicePointManager.SecurityProtocol = SecurityProtocolType.SystemDefault
             End If
         Else
@@ -411,8 +411,8 @@ Module Module1
             ' The order is stored in f_config before anything is sent, so it is recorded even when
             ' the monitoring call fails. Only IOException is handled here. Other exceptions reach
             ' Main.
-            Save_State(Cueillette, Poste)
-            Upload_Fichier(Cueillette, PosteWithEquipment, Equipment)
+            Save_State(Ordre, Poste)
+            Upload_Fichier(Ordre, Site, Equipment)
         Catch ex As System.IO.IOException
             EventLogErr("Error: System.IO.IOException" & vbCrLf & vbCrLf & ex.Message, Event_Id.General, Category_Id.System)
             Quit()
@@ -454,16 +454,15 @@ Module Module1
 
     ' TimeOutRemaining : Si la cueillette est "Cycle de nuit" alors indiquer le nombre de plateau non livrer dans le message
     ' ou le nombre de boites restantes
-    Private Function TimeOutRemaining(ByVal Category As Category_Id, ByVal Cu As String, ByVal ModuleS As Boolean) As String
+    Private Function TimeOutRemaining(ByVal Category As Category_Id, ByVal Equipment As String, ByVal ModuleS As Boolean) As String
         Dim selectSQL As String
 
         If Category = Category_Id.CycleDeNuit Then
             If Not Paramètre.CueilletteTC2 Then
-                ' Cu is the equipment digit, so the storage code is "ST" followed by that digit,
-                ' for example ST1.
-                selectSQL = "select distinct(x_adr) from f_stock where x_mag in (select m.x_mag from f_espace e inner join f_mag m on m.x_type_mag=e.x_poste where e.x_mag='ST" & Cu & "' and x_eco_type='T' and x_inhiber='0')"
+                ' The storage code is "ST" followed by the equipment digit, for example ST1.
+                selectSQL = "select distinct(x_adr) from f_stock where x_mag in (select m.x_mag from f_espace e inner join f_mag m on m.x_type_mag=e.x_poste where e.x_mag='ST" & Equipment & "' and x_eco_type='T' and x_inhiber='0')"
             Else
-                selectSQL = "select distinct(x_adr) from f_stock where x_mag in (select x_mag from f_espace where x_alloc=1 and x_service=0 and x_poste in (select x_poste from f_espace where x_mag='ST" & Cu & "' and x_poste in (select x_poste from f_espace where x_alloc=1 and x_service=0 and x_mag like 'DC%')))"
+                selectSQL = "select distinct(x_adr) from f_stock where x_mag in (select x_mag from f_espace where x_alloc=1 and x_service=0 and x_poste in (select x_poste from f_espace where x_mag='ST" & Equipment & "' and x_poste in (select x_poste from f_espace where x_alloc=1 and x_service=0 and x_mag like 'DC%')))"
             End If
             Using select_stock As New select_SQL(selectSQL, 30)
                 Return select_stock.Data.Rows.Count.ToString() & " boites restantes"
@@ -480,15 +479,13 @@ Module Module1
     End Function
 
     ' Upload les informations de monitoring avec HTTP POST
-    Private Sub Upload_Fichier(ByVal Ordre As String, ByVal Site As String, ByVal Cueillette As String)
-        Dim PoseteWithEquipment As String = Cueillette
+    Private Sub Upload_Fichier(ByVal Ordre As String, ByVal Site As String, ByVal Equipment As String)
         Dim UrlMonitoring As String = ""
         Dim Token As String = ""
-        ' The third parameter receives the equipment digit from Run. Example: "Site1_Presence"
-        ' arrives as Site "Site" and digit "1", so the poste sent to monitoring is "Site_1" and
-        ' PosteWithCueillette is "[1]".
-        Dim Poste As String = Site & "_" & Cueillette
-        Dim PosteWithCueillette As String = "[" & Cueillette & "]"
+        ' Example: "Site1_Presence" arrives as Site "Site" and Equipment "1", so the poste sent to
+        ' monitoring is "Site_1" and Numero is "[1]".
+        Dim Poste As String = Site & "_" & Equipment
+        Dim Numero As String = "[" & Equipment & "]"
         Dim Message As String = ""
         Dim Sujet As String = "Sujet non défini"
 
@@ -507,7 +504,7 @@ Module Module1
         ' Cycle orders recognised by FindCycleOrder take priority over the named orders below.
         If FindCycleOrder(Ordre, myCycleType, myCycleStep) Then
             EtatPulse = myCycleType.Etat(myCycleStep)
-            Sujet = myCycleType.Subject(myCycleStep, PosteWithCueillette)
+            Sujet = myCycleType.Subject(myCycleStep, Numero)
             Message = Sujet + " sur " + Site
             EventId = myCycleType.EventId(myCycleStep)
             CategoryId = myCycleType.Category
@@ -516,7 +513,7 @@ Module Module1
                 If Paramètre.Adresse_IP_BDD <> "" Then
                     ' The count is added only for a TimeOut step when a database is configured. An
                     ' empty result leaves the subject unchanged.
-                    Dim Texte As String = TimeOutRemaining(myCycleType.Category, PoseteWithEquipment, ModuleS)
+                    Dim Texte As String = TimeOutRemaining(myCycleType.Category, Equipment, ModuleS)
                     If Texte <> "" Then
                         Sujet = Sujet & " (" & Texte & ")"
                         Message = Message & ", " & Texte
