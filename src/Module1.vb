@@ -719,11 +719,11 @@ Module Module1
             MessageLog.Append("Token: " & Token & vbCrLf)
             If Not ex.InnerException Is Nothing Then
                 MessageLog.Append("Cause: " & ex.InnerException.Message & vbCrLf)
-                Dim Quete = TryCast(ex.InnerException, System.Net.WebException)
-                If Not Quete Is Nothing Then
-                    MessageLog.Append("Statut: " & Quete.Status.ToString() & vbCrLf)
-                    If Not Quete.InnerException Is Nothing Then
-                        MessageLog.Append("Detail: " & Quete.InnerException.Message & vbCrLf)
+                Dim WebError = TryCast(ex.InnerException, System.Net.WebException)
+                If Not WebError Is Nothing Then
+                    MessageLog.Append("Statut: " & WebError.Status.ToString() & vbCrLf)
+                    If Not WebError.InnerException Is Nothing Then
+                        MessageLog.Append("Detail: " & WebError.InnerException.Message & vbCrLf)
                     End If
                 End If
             End If
@@ -950,15 +950,15 @@ Module Module1
                                                 ' Entry names are <x_pk>__<chrono>__<x_variable
                                                 ' without dots>.xml. The x_pk keeps the names unique
                                                 ' within the zip.
-                                                Dim ZipEntryZip As ZipArchiveEntry = zip.CreateEntry(LineRow("x_pk") & "__" & LineRow("chrono") & "__" & Replace(LineRow("x_variable"), ".", "") & ".xml")
+                                                Dim ZipEntry As ZipArchiveEntry = zip.CreateEntry(LineRow("x_pk") & "__" & LineRow("chrono") & "__" & Replace(LineRow("x_variable"), ".", "") & ".xml")
                                                 Using Writer = New IO.MemoryStream
-                                                    Using zipStreams = ZipEntryZip.Open()
+                                                    Using ZipStream = ZipEntry.Open()
                                                         ' GetBytes never emits the preamble, so each entry
                                                         ' holds x_valeur without a BOM.
                                                         ByteArray = (New System.Text.UTF8Encoding(True)).GetBytes(LineRow("x_valeur"))
                                                         Writer.Write(ByteArray, 0, ByteArray.Length)
                                                         Writer.Seek(0, IO.SeekOrigin.Begin)
-                                                        Writer.CopyTo(zipStreams)
+                                                        Writer.CopyTo(ZipStream)
                                                     End Using
                                                 End Using
                                                 ' The row is deleted only after its entry has been
@@ -1047,14 +1047,14 @@ Module Module1
             If Not CheckTableExists("z_liste_valide", Paramètre.Nom_BDD) Then
                 ExecSQL("CREATE TABLE z_liste_valide LIKE f_liste_valide;", 600)
             End If
-            Dim select_linst_row_number As select_SQL
+            Dim select_liste_row_number As select_SQL
 
             MessageLog.Append("Move the f_liste_valide to z_liste_valide (" & PurgeProdListeItem.ToString & "): " & vbCrLf)
             ' Retrive table last row number to compare before and after insert
-            select_linst_row_number = New select_SQL("SELECT IFNULL(max(x_pk),0) AS x_pk FROM z_liste_valide", 30)
+            select_liste_row_number = New select_SQL("SELECT IFNULL(max(x_pk),0) AS x_pk FROM z_liste_valide", 30)
 
             ' insert data in the archive table
-            ExecSQL(String.Format("INSERT INTO z_liste_valide SELECT * FROM f_liste_valide WHERE x_pk > {0}", select_linst_row_number.Data.Rows(0)("x_pk")), 3600)
+            ExecSQL(String.Format("INSERT INTO z_liste_valide SELECT * FROM f_liste_valide WHERE x_pk > {0}", select_liste_row_number.Data.Rows(0)("x_pk")), 3600)
 
             ' delete from the normal table
             ExecSQL("DELETE FROM f_liste_valide WHERE x_chrono < DATE_SUB(now(), INTERVAL " & PurgeProdListeItem.ToString & " DAY);", 3600)
@@ -1081,10 +1081,10 @@ Module Module1
 
         If CheckTableExists("f_item", Paramètre.Nom_BDD) Then
             MessageLog.Append("Check orphans f_item and delete them: ")
-            Dim itemw_select As select_SQL
-            itemw_select = New select_SQL("SELECT itm.x_pk FROM f_item itm LEFT JOIN f_liste lst ON lst.x_liste = itm.x_liste AND lst.x_mode = itm.x_mode WHERE itm.x_mode = 'S' AND lst.x_liste IS null;", 30)
-            MessageLog.Append("Found " & itemw_select.Data.Rows.Count & " record(s)" & vbCrLf)
-            For Each row As DataRow In itemw_select.Data.Rows
+            Dim item_select As select_SQL
+            item_select = New select_SQL("SELECT itm.x_pk FROM f_item itm LEFT JOIN f_liste lst ON lst.x_liste = itm.x_liste AND lst.x_mode = itm.x_mode WHERE itm.x_mode = 'S' AND lst.x_liste IS null;", 30)
+            MessageLog.Append("Found " & item_select.Data.Rows.Count & " record(s)" & vbCrLf)
+            For Each row As DataRow In item_select.Data.Rows
                 ExecSQL("DELETE FROM f_item WHERE x_pk = " & row.Item("x_pk"), 600)
             Next
         End If
@@ -1142,7 +1142,7 @@ Module Module1
         Dim Request As Net.HttpWebRequest
         Dim Response As Net.HttpWebResponse = Nothing
         Dim AuthInfo As Net.NetworkCredential
-        Dim Writer As System.IO.Stream
+        Dim ResponseStream As System.IO.Stream
         Dim Reader As System.IO.StreamReader
         Dim Proxy As WebProxy
         Dim ProxyUri As Uri
@@ -1212,11 +1212,11 @@ Module Module1
             ' The follow-up updates run only on a 200 reply. Any other 2xx still ends with
             ' "Execute with success".
             If Response.StatusCode = HttpStatusCode.OK Then
-                Writer = Response.GetResponseStream()
-                Reader = New System.IO.StreamReader(Writer)
+                ResponseStream = Response.GetResponseStream()
+                Reader = New System.IO.StreamReader(ResponseStream)
                 Rep = Reader.ReadToEnd()
                 Reader.Close()
-                Writer.Close()
+                ResponseStream.Close()
                 Dim UserList() As UserClass = System.Text.Json.JsonSerializer.Deserialize(Of UserClass())(Rep)
 
                 MessageLog.Append("--------" + vbCrLf)
@@ -1310,7 +1310,7 @@ Module Module1
         Dim Request As Net.HttpWebRequest
         Dim Response As Net.HttpWebResponse = Nothing
         Dim AuthInfo As Net.NetworkCredential
-        Dim Writer As System.IO.Stream
+        Dim ResponseStream As System.IO.Stream
         Dim Reader As System.IO.StreamReader
         Dim Proxy As WebProxy
         Dim ProxyUri As Uri
@@ -1377,12 +1377,12 @@ Module Module1
             Response = Request.GetResponse()
             MessageLog.Append("Status: " + CInt(Response.StatusCode).ToString() + vbCrLf)
             If Response.StatusCode = HttpStatusCode.OK Then
-                Writer = Response.GetResponseStream()
-                Reader = New System.IO.StreamReader(Writer)
+                ResponseStream = Response.GetResponseStream()
+                Reader = New System.IO.StreamReader(ResponseStream)
                 Rep = Reader.ReadToEnd()
                 MessageLog.Append("--------" + vbCrLf + Rep.ToString() + vbCrLf + "--------" + vbCrLf)
                 Reader.Close()
-                Writer.Close()
+                ResponseStream.Close()
             End If
 
             ' Verify the status exit
@@ -1424,7 +1424,7 @@ Module Module1
         Dim Request As Net.HttpWebRequest
         Dim Response As Net.HttpWebResponse = Nothing
         Dim AuthInfo As Net.NetworkCredential
-        Dim Writer As System.IO.Stream
+        Dim ResponseStream As System.IO.Stream
         Dim Reader As System.IO.StreamReader
         Dim Proxy As WebProxy
         Dim ProxyUri As Uri
@@ -1491,12 +1491,12 @@ Module Module1
             Response = Request.GetResponse()
             MessageLog.Append("Status: " + CInt(Response.StatusCode).ToString() + vbCrLf)
             If Response.StatusCode = HttpStatusCode.OK Then
-                Writer = Response.GetResponseStream()
-                Reader = New System.IO.StreamReader(Writer)
+                ResponseStream = Response.GetResponseStream()
+                Reader = New System.IO.StreamReader(ResponseStream)
                 Rep = Reader.ReadToEnd()
                 MessageLog.Append("--------" + vbCrLf + Rep.ToString() + vbCrLf + "--------" + vbCrLf)
                 Reader.Close()
-                Writer.Close()
+                ResponseStream.Close()
             End If
 
             ' Only 201 Created is success. A 200 reply has its body logged above and then fails
@@ -1600,8 +1600,8 @@ Module Module1
     ' byteCount   The number of bytes as long integer
     ' Return string Ex: BytesToString(200) = "200B"
     Private Function BytesToString(ByVal byteCount As Long) As String
-        Dim Suffiex() As String = {"B", "KB", "MB", "GB", "TB", "PB", "EB"} ' Longs run out around EB
-        If byteCount = 0 Then Return "0" & Suffiex(0)
+        Dim Suffixes() As String = {"B", "KB", "MB", "GB", "TB", "PB", "EB"} ' Longs run out around EB
+        If byteCount = 0 Then Return "0" & Suffixes(0)
         Dim ByteNumber As Long = Math.Abs(byteCount)
         ' Example: 1536 bytes gives log base 1024 ≈ 1.06, so Place is 1, the value is 1.5 and the
         ' result is "1.5KB". The decimal separator follows the current culture, so a French system
@@ -1610,20 +1610,20 @@ Module Module1
         Dim Num As Double = Math.Round(ByteNumber / Math.Pow(1024, Place), 1)
         ' The sign is put back after the scaling on the absolute value, so negative counts keep
         ' their minus sign.
-        Return (Math.Sign(byteCount) * Num).ToString() + Suffiex(Place)
+        Return (Math.Sign(byteCount) * Num).ToString() + Suffixes(Place)
     End Function
 
     ' Simple function to write response
     Public Function Decode_Body_Response(HttpResp As HttpWebResponse) As String
-        Dim Writer As System.IO.Stream
+        Dim ResponseStream As System.IO.Stream
         Dim Reader As System.IO.StreamReader
         Dim Rep As String
 
-        Writer = HttpResp.GetResponseStream()
-        Reader = New System.IO.StreamReader(Writer)
+        ResponseStream = HttpResp.GetResponseStream()
+        Reader = New System.IO.StreamReader(ResponseStream)
         Rep = Reader.ReadToEnd()
         Reader.Close()
-        Writer.Close()
+        ResponseStream.Close()
         Return Rep
     End Function
 
