@@ -305,11 +305,11 @@ Public Class modParamètres
         Dim SplitValue = setting.Value.Split({";"c}, StringSplitOptions.RemoveEmptyEntries)
         ' Each entry becomes its parent folder. Example: "C:\A\App1\;C:\A\App2;D:\B\App3" gives
         ' C:\A, C:\A, D:\B. An entry with no parent yields nothing and is filtered out next.
-        Dim NettoyageSlash = SplitValue.Select(Function(p) IO.Path.GetDirectoryName(p.Trim.TrimEnd("\"))) 'prend uniquement le parent
-        Dim DejaStringDossier = NettoyageSlash.Where(Function(p) String.IsNullOrEmpty(p) = False)
+        Dim DossiersParents = SplitValue.Select(Function(p) IO.Path.GetDirectoryName(p.Trim.TrimEnd("\"))) 'prend uniquement le parent
+        Dim DossiersNonVides = DossiersParents.Where(Function(p) String.IsNullOrEmpty(p) = False)
         ' Comparison ignores case, so "C:\A" and "c:\a" count once, and the first spelling is
         ' kept. The example above becomes "C:\A;D:\B".
-        Dim distinctDir = DejaStringDossier.Distinct(StringComparer.OrdinalIgnoreCase) 'Garde les valeurs uniques
+        Dim distinctDir = DossiersNonVides.Distinct(StringComparer.OrdinalIgnoreCase) 'Garde les valeurs uniques
 
         ' If every entry was dropped, this returns an empty string, which is then stored as
         ' DossierPartage.
@@ -346,7 +346,7 @@ Public Class modParamètres
     ''' The key must already exist, otherwise Item returns Nothing and the assignment fails. The
     ''' file is saved on every call.
     ''' </summary>
-    Private Sub Modifi_Paramètre(ByVal Clé As String, ByVal Valeur As String)
+    Private Sub ModifieParamètre(ByVal Clé As String, ByVal Valeur As String)
         config.AppSettings.Settings.Item(Clé).Value = Valeur
         config.Save(ConfigurationSaveMode.Modified)
     End Sub

@@ -8,7 +8,7 @@ Imports System.Configuration
 Public Class modParamètres
 
     ''' <summary>
-    ''' Kept open after construction so Modifi_Paramètre can write back to the same file.
+    ''' Kept open after construction so ModifieParamètre can write back to the same file.
     ''' </summary>
     Private config As Configuration
 
@@ -379,7 +379,7 @@ Public Class modParamètres
     ''' Settings(Clé) Nothing and the assignment throws. Each call saves the file at once, and the
     ''' matching property field is left unchanged.
     ''' </summary>
-    Private Sub Modifi_Paramètre(Clé As String, Valeur As String)
+    Private Sub ModifieParamètre(Clé As String, Valeur As String)
         config.AppSettings.Settings(Clé).Value = Valeur
         config.Save(ConfigurationSaveMode.Modified)
     End Sub

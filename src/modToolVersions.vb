@@ -66,12 +66,12 @@ Public Module modToolVersions
                               ByVal Scanner As Func(Of String, List(Of ToolVersionEntry))) As List(Of ToolVersionEntry)
         Dim Entries As New List(Of ToolVersionEntry)
         Dim Deja As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        For Each Suit As String In Patterns
+        For Each Pattern As String In Patterns
             Dim Dossiers As List(Of String)
             Try
-                Dossiers = ExpandPattern(Suit)
+                Dossiers = ExpandPattern(Pattern)
             Catch ex As Exception
-                Entries.Add(New ToolVersionEntry With {.Kind = Kind, .Folder = Suit, .Error = ex.Message})
+                Entries.Add(New ToolVersionEntry With {.Kind = Kind, .Folder = Pattern, .Error = ex.Message})
                 Continue For
             End Try
             For Each Dossier As String In Dossiers
@@ -97,19 +97,19 @@ Public Module modToolVersions
     Private Function ExpandPattern(ByVal Pattern As String) As List(Of String)
         Dim Racine = Path.GetPathRoot(Pattern)
         Dim Segments = Pattern.Substring(Racine.Length).Split({"\"c}, StringSplitOptions.RemoveEmptyEntries)
-        Dim Equipe = Racine
+        Dim BaseFolder = Racine
         Dim I = 0
         ' The leading segments without wildcards form the base, which must exist. Otherwise
         ' the whole pattern becomes a single error row in ScanKind.
         While I < Segments.Length AndAlso Segments(I).IndexOfAny({"*"c, "?"c}) < 0
-            Equipe = Path.Combine(Equipe, Segments(I))
+            BaseFolder = Path.Combine(BaseFolder, Segments(I))
             I += 1
         End While
-        If Not Directory.Exists(Equipe) Then
-            Throw New DirectoryNotFoundException("Dossier introuvable : " & Equipe)
+        If Not Directory.Exists(BaseFolder) Then
+            Throw New DirectoryNotFoundException("Dossier introuvable : " & BaseFolder)
         End If
 
-        Dim Res As New List(Of String) From {Equipe}
+        Dim Res As New List(Of String) From {BaseFolder}
         For J As Integer = I To Segments.Length - 1
             Dim Segment = Segments(J)
             Dim Suiv As New List(Of String)
