@@ -865,7 +865,7 @@ Module Module1
         Dim ReportHeaders As List(Of String) = New List(Of String) From {
             "token=" & Token,
             "poste=" & Poste,
-            "etat=" & Etat.ToString(),
+            "etat=" & Etat,
             "message=" & Message,
             "sujet=" & Sujet,
             "progname=PURGEMYSQL",
@@ -1149,7 +1149,7 @@ Module Module1
         Dim ReportHeaders As List(Of String) = New List(Of String) From {
             "token=" & Token,
             "poste=" & Poste,
-            "etat=" & Etat.ToString(),
+            "etat=" & Etat,
             "message=" & Message,
             "sujet=" & Sujet,
             "progname=SOLDETRAUSER",
@@ -1317,7 +1317,7 @@ Module Module1
         Dim ReportHeaders As List(Of String) = New List(Of String) From {
             "token=" & Token,
             "poste=" & Poste,
-            "etat=" & Etat.ToString(),
+            "etat=" & Etat,
             "message=" & Message,
             "sujet=" & Sujet,
             "progname=MYSQLBACKUP",
@@ -1380,7 +1380,7 @@ Module Module1
                 ResponseStream = Response.GetResponseStream()
                 Reader = New System.IO.StreamReader(ResponseStream)
                 Rep = Reader.ReadToEnd()
-                MessageLog.Append("--------" + vbCrLf + Rep.ToString() + vbCrLf + "--------" + vbCrLf)
+                MessageLog.Append("--------" + vbCrLf + Rep + vbCrLf + "--------" + vbCrLf)
                 Reader.Close()
                 ResponseStream.Close()
             End If
@@ -1431,7 +1431,7 @@ Module Module1
         Dim ReportHeaders As List(Of String) = New List(Of String) From {
             "token=" & Token,
             "poste=" & Poste,
-            "etat=" & Etat.ToString(),
+            "etat=" & Etat,
             "code=" & EtatCode.ToString(),
             "message=" & Message,
             "sujet=" & Sujet,
@@ -1487,14 +1487,13 @@ Module Module1
             dataStream.Close()
 
             ' Execute query
-            Response = Nothing
             Response = Request.GetResponse()
             MessageLog.Append("Status: " + CInt(Response.StatusCode).ToString() + vbCrLf)
             If Response.StatusCode = HttpStatusCode.OK Then
                 ResponseStream = Response.GetResponseStream()
                 Reader = New System.IO.StreamReader(ResponseStream)
                 Rep = Reader.ReadToEnd()
-                MessageLog.Append("--------" + vbCrLf + Rep.ToString() + vbCrLf + "--------" + vbCrLf)
+                MessageLog.Append("--------" + vbCrLf + Rep + vbCrLf + "--------" + vbCrLf)
                 Reader.Close()
                 ResponseStream.Close()
             End If

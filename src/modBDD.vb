@@ -359,7 +359,7 @@ Public Module modBDD
             OuvreConnexion()
             Command.CommandText = TexteRequête
             Command.CommandTimeout = Timeout
-            Dim CR As Integer = CInt(Command.ExecuteNonQuery())
+            Command.ExecuteNonQuery()
         Catch ex As Exception
             MessageLog.Append("Erreur SQL: " & ex.Message & " : " & TexteRequête & vbCrLf)
         Finally

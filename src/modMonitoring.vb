@@ -19,7 +19,7 @@ Module modMonitoring
         Dim lstparam As New List(Of String) From {
             "token=" & Token,
             "poste=" & Poste,
-            "etat=" & Etat.ToString,
+            "etat=" & Etat,
             "message=" & WebUtility.UrlEncode(Message),
             "sujet=" & WebUtility.UrlEncode(Sujet),
             "progname=" & AppName,
@@ -83,7 +83,7 @@ Module modMonitoring
                 oReq.ContentType = "application/x-www-form-urlencoded"
                 'and the length of the content to the request
                 oReq.ContentLength = oPostData.Length
-                oReq.UserAgent = $"Mozilla/5.0 (Windows NT 10.0; Win64; x64; rv:131.0) Gecko/20100101 Firefox/131.0"
+                oReq.UserAgent = "Mozilla/5.0 (Windows NT 10.0; Win64; x64; rv:131.0) Gecko/20100101 Firefox/131.0"
 
                 'Write the data to the request stream
                 Dim oWriteStream As Stream = oReq.GetRequestStream()
@@ -104,7 +104,7 @@ Module modMonitoring
                     'read the response stream into a local string
                     oReponse = oStreamReadRsp.ReadToEnd()
                     'close the response stream
-                    CurLog.Append("--------" & vbCrLf & oReponse.ToString() & vbCrLf & "--------" & vbCrLf)
+                    CurLog.Append("--------" & vbCrLf & oReponse & vbCrLf & "--------" & vbCrLf)
                     oStreamReadRsp.Close()
                     oResponseStream.Close()
                 End If
