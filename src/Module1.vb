@@ -653,7 +653,7 @@ Module Module1
     Private Sub System_Check_Request(ByVal Url As String, ByVal Token As String, ByVal Poste As String)
         ' The list includes every drive letter, removable and network drives too. Drives that are
         ' not ready are logged and left out of the report.
-        Dim AllEquipmentInventory As DriveInfo() = DriveInfo.GetDrives()
+        Dim AllDrives As DriveInfo() = DriveInfo.GetDrives()
         Dim Message As String = ""
         Dim NewUrl As String
         Dim Response As HttpWebResponse = Nothing
@@ -662,30 +662,30 @@ Module Module1
         ' Send to the monitoring
         NewUrl = Url.Replace("heartbeat.php", "report.php")
 
-        ' Send every equipment disk information to the monitoring
-        For Each Equipment As DriveInfo In AllEquipmentInventory
+        ' Send every drive's disk information to the monitoring
+        For Each Drive As DriveInfo In AllDrives
             Try
-                MessageLog.Append(String.Format("Drive {0}", Equipment.Name) & vbCrLf)
-                MessageLog.Append(String.Format("  Drive type: {0}", Equipment.DriveType) & vbCrLf)
+                MessageLog.Append(String.Format("Drive {0}", Drive.Name) & vbCrLf)
+                MessageLog.Append(String.Format("  Drive type: {0}", Drive.DriveType) & vbCrLf)
 
-                If Equipment.IsReady = True Then
-                    MessageLog.Append(String.Format("  Volume label: {0}", Equipment.VolumeLabel) & vbCrLf)
-                    MessageLog.Append(String.Format("  File system: {0}", Equipment.DriveFormat) & vbCrLf)
+                If Drive.IsReady = True Then
+                    MessageLog.Append(String.Format("  Volume label: {0}", Drive.VolumeLabel) & vbCrLf)
+                    MessageLog.Append(String.Format("  File system: {0}", Drive.DriveFormat) & vbCrLf)
                     MessageLog.Append(String.Format("  Available space to current user: {0, 10}",
-                        BytesToString(Equipment.AvailableFreeSpace)) & vbCrLf)
+                        BytesToString(Drive.AvailableFreeSpace)) & vbCrLf)
 
                     MessageLog.Append(String.Format("  Total available space:           {0, 10}",
-                        BytesToString(Equipment.TotalFreeSpace)) & vbCrLf)
+                        BytesToString(Drive.TotalFreeSpace)) & vbCrLf)
 
                     MessageLog.Append(String.Format("  Total size of drive:             {0, 10}",
-                        BytesToString(Equipment.TotalSize)) & vbCrLf)
+                        BytesToString(Drive.TotalSize)) & vbCrLf)
 
                     ' Each ready drive gives one line: name without backslash, type, label,
                     ' format, then three sizes in raw bytes. Example:
                     ' "C:;Fixed;OS;NTFS;1073741824;1073741824;268435456000".
                     Message = Message + String.Format("{0};{1};{2};{3};{4};{5};{6}" & vbCrLf,
-                        Equipment.Name.Replace("\", String.Empty), Equipment.DriveType, Equipment.VolumeLabel,
-                        Equipment.DriveFormat, Equipment.AvailableFreeSpace, Equipment.TotalFreeSpace, Equipment.TotalSize)
+                        Drive.Name.Replace("\", String.Empty), Drive.DriveType, Drive.VolumeLabel,
+                        Drive.DriveFormat, Drive.AvailableFreeSpace, Drive.TotalFreeSpace, Drive.TotalSize)
                 Else
                     MessageLog.Append("  Not ready, skipped" & vbCrLf)
                 End If
