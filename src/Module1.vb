@@ -358,7 +358,7 @@ Module Module1
             'Site
             Site = Args(1) & " " & Left(Args(2), Args(2).IndexOf("_"))
             Poste = Site
-            ' Verify if last char is number, if numbert this is the equipment number
+            ' Verify if last char is number, if number this is the equipment number
             If EquipmentNumber.Contains(Right(Site, 1)) Then
                 Equipment = Right(Site, 1)
                 Site = Left(Site, Site.Length - 1)
@@ -372,7 +372,7 @@ Module Module1
             'Site
             Site = Left(Args(1), Args(1).IndexOf("_"))
             Poste = Site
-            ' Recherche de l'idex de l'équipement
+            ' Recherche de l'index de l'équipement
             If EquipmentNumber.Contains(Right(Site, 1)) Then
                 Equipment = Right(Site, 1)
                 Site = Left(Site, Site.Length - 1)
@@ -382,7 +382,7 @@ Module Module1
             Ordre = Mid(Args(1), Args(1).IndexOf("_") + 2)
         End If
 
-        ' Set TLS protocl version
+        ' Set TLS protocol version
         ServicePointManager.Expect100Continue = True
         TlsVersion = Paramètre.TlsVersion
         ' Each branch replaces the process-wide protocol set with a single value, which then
@@ -1612,7 +1612,7 @@ Module Module1
         Return (Math.Sign(byteCount) * Num).ToString() + Suffixes(Place)
     End Function
 
-    ' Simple function to write response
+    ' Simple function to read the response body
     Public Function Decode_Body_Response(HttpResp As HttpWebResponse) As String
         Dim ResponseStream As System.IO.Stream
         Dim Reader As System.IO.StreamReader
@@ -1627,10 +1627,10 @@ Module Module1
     End Function
 
     ' Log the event in the event manager EventLogInfo 
-    'Syntaxe Write(String, Event Value, Event Type)
+    'Syntaxe EventLogInfo(Message, EventId, CategoryId)
     '   Message     = To display
-    '   EventId     = Category
-    '   EntryType   = Error, Information, SuccessAudit, FailureAudit
+    '   EventId     = Event_Id value
+    '   CategoryId  = Category_Id value
     Public Sub EventLogInfo(ByVal Message As String, Optional ByVal EventID As Integer = 1, Optional ByVal CategoryId As Short = 0)
         WriteEvent(Message, EventLogEntryType.Information, EventID, CategoryId)
     End Sub

@@ -211,9 +211,9 @@ Public Module modBDD
         MessageLog.Append("----" & vbCrLf)
 
         For Each R As DataRow In RSQL.Data.Rows
-            TableName = r!tablename
-            TableEngine = r!tableengine
-            TableCollation = r!tablecollation
+            TableName = R!tablename
+            TableEngine = R!tableengine
+            TableCollation = R!tablecollation
             If TableName.StartsWith("f_") Or TableName.StartsWith("web_") Then
                 MessageLog.Append($"{TimeNow}: Maintenance table: {TableName}" & vbCrLf)
                 ExecSQL($"ANALYZE TABLE {TableName}", 0)
@@ -272,9 +272,9 @@ Public Module modBDD
 
         For Each R As DataRow In RSQL.Data.Rows
             Try
-                ExecSQL(r!alter_query, 7200)
+                ExecSQL(R!alter_query, 7200)
             Catch ex As Exception
-                MessageLog.Append(TimeNow & String.Format("{0}.{1}: failed", r!table_name, r!column_name) & vbCrLf)
+                MessageLog.Append(TimeNow & String.Format("{0}.{1}: failed", R!table_name, R!column_name) & vbCrLf)
             End Try
         Next
 
